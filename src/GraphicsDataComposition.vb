@@ -166,6 +166,7 @@ Public Class GraphicsDataComposition
                         If m_Composition.TimelineState = GraphicsTimelineState.Running Then
                             'If the composition is running, then run the DataChangeIn event if they have continous loops all the other event must be stopped... 
                             If m_Composition.TimelineType = GraphicsEventType.DataChangeIn Then
+                                p.InTimeline = m_Composition.Timeline
                                 p.State = PendingUpdateState.InTransitionWait
                             Else
                                 ' Another timeline is already playing, so values are committed
@@ -237,7 +238,7 @@ Public Class GraphicsDataComposition
     ''' item wins.
     ''' </summary>
     Public Function GetItem(name As String) As IGraphicsDataItem Implements IGraphicsData.GetItem
-        For Each data In Me.GetAllData()
+        For Each data As IGraphicsData In Me.GetAllData()
             Dim lst As String() = data.GetNames()
             For Each nm In lst
                 If nm = name Then
@@ -253,7 +254,7 @@ Public Class GraphicsDataComposition
     ''' </summary>
     Public Function GetNames() As String() Implements IGraphicsData.GetNames
         Dim lst As New List(Of String)()
-        For Each data In Me.GetAllData()
+        For Each data As IGraphicsData In Me.GetAllData()
             lst.AddRange(data.GetNames())
         Next
         Return lst.ToArray()
