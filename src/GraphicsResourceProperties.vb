@@ -227,12 +227,14 @@ Public Class GraphicsBitmapSource
     End Sub
 
     ''' <summary>
-    ''' The bitmap of the frame at Position.
+    ''' The bitmap of the frame at Position; a looping Position past 1 starts the sequence again.
     ''' </summary>
     Protected Overrides Function CreateResource() As GraphicsResource
         Dim frames As String() = GetFrames()
         If frames.Length = 0 Then Return Nothing
-        Dim f As String = frames(CInt(Math.Max(0, Math.Min(frames.Length - 1, Math.Floor(GetPropertySingle(POSITION_PROPERTY) * frames.Length)))))
+        Dim pos As Single = GetPropertySingle(POSITION_PROPERTY)
+        If pos > 1 Then pos -= CSng(Math.Floor(pos))
+        Dim f As String = frames(CInt(Math.Max(0, Math.Min(frames.Length - 1, Math.Floor(pos * frames.Length)))))
         If f.StartsWith(RESOURCE_PREFIX) Then
             Using s As IO.Stream = GetType(GraphicsBitmapSource).Assembly.GetManifestResourceStream(f.Substring(RESOURCE_PREFIX.Length) & ".png")
                 Return m_Composition.Device.CreateBitmap(f, s)
