@@ -157,10 +157,11 @@ Public MustInherit Class TextObjectBase
 
 #Region "Text layout"
     ''' <summary>
-    ''' Stores the text and lays it out.
+    ''' Stores the text, keeps the data item's value in step with it and lays it out.
     ''' </summary>
     Protected Overridable Sub SetTextData(value As String)
         GetProperty(TEXT_PROPERTY).Value = value
+        m_Data.UpdateValue(TEXT_PROPERTY, value)
         SetText(value)
     End Sub
 
