@@ -34,6 +34,7 @@ Public Class CompositionTests
         l.Composition.Add(New TextObject(l.Composition) With {.Name = "Home", .Text = "3"}, True)
         l.Composition.Add(New RectangleObject(l.Composition) With {.Name = "Back", .X = 50}, True)
         c.Add(l, True)
+        c.Add(New TickerObject(c) With {.Name = "Crawl", .Text = "News", .Speed = 5, .Direction = GraphicsTickerDirection.Top}, True)
         Return t
     End Function
 
@@ -45,8 +46,8 @@ Public Class CompositionTests
         Dim c2 As GraphicsComposition = NewComposition()
         c2.FromXML(n)
         c2.ImportObjects(n)
-        Assert.Equal(4, c2.Count)
-        For i As Integer = 0 To 3
+        Assert.Equal(5, c2.Count)
+        For i As Integer = 0 To 4
             Assert.True(CType(c(i), GraphicsProperties) = c2(i))
         Next
         Assert.Equal("Hello", CType(c2.FindObject("Title"), TextObject).Text)
@@ -56,6 +57,9 @@ Public Class CompositionTests
         Assert.Equal({"Home", "Back"}, layer.Objects().Select(Function(o) o.Name))
         Assert.Equal("3", CType(layer(0), TextObject).Text)
         Assert.Equal(50.0F, layer(1).X)
+        Dim crawl As TickerObject = c2.FindObject("Crawl")
+        Assert.Equal("News", crawl.Text)
+        Assert.Equal(GraphicsTickerDirection.Top, crawl.Direction)
         Assert.Same(layer, layer(0).OwnerComposition)
         Assert.Same(c2, layer.GetRootComposition())
     End Sub
