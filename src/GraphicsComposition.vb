@@ -158,10 +158,15 @@ Public MustInherit Class GraphicsCompositionRenderBase
         Next
     End Sub
 
-    Friend Sub ComposeObjects(ctx As GraphicsContext)
+    ''' <summary>
+    ''' Composes every visible object onto rt.
+    ''' </summary>
+    Friend Sub ComposeObjects(ctx As GraphicsContext, rt As GraphicsRenderTarget)
+        ctx.BeginCompose(rt)
         For Each o As GraphicsObject In Objects()
             If o.Visible Then o.Compose(ctx)
         Next
+        ctx.EndCompose()
     End Sub
 
     ''' <summary>
@@ -245,11 +250,7 @@ Public Class GraphicsCompositionLayer
         Dim ctx As GraphicsContext = Device.GetContext()
         RenderObjects(ctx)
         If AlwaysCreateRenderTarget OrElse Count > 0 Then UpdateRenderTarget(Nothing)
-        If m_RenderTarget IsNot Nothing Then
-            ctx.BeginCompose(m_RenderTarget)
-            ComposeObjects(ctx)
-            ctx.EndCompose()
-        End If
+        If m_RenderTarget IsNot Nothing Then ComposeObjects(ctx, m_RenderTarget)
     End Sub
 
     Protected Overrides Sub DisposeInternal()

@@ -42,10 +42,7 @@ Public Class GraphicsInstance
     End Sub
 
     Public Sub Compose()
-        Dim ctx As GraphicsContext = m_Device.GetContext()
-        ctx.BeginCompose(m_RenderTarget)
-        m_Composition.ComposeObjects(ctx)
-        ctx.EndCompose()
+        m_Composition.ComposeObjects(m_Device.GetContext(), m_RenderTarget)
     End Sub
 
     ''' <summary>

@@ -39,18 +39,9 @@ End Class
 Public Class GraphicsAnimationBuilderXML
     Inherits GraphicsXMLAttribute
 
-    Private m_Type As GraphicsAnimationBuilderType
-
     Public Sub New(name As String, type As GraphicsAnimationBuilderType, flag As Boolean)
         MyBase.New(name, flag)
-        m_Type = type
     End Sub
-
-    Public ReadOnly Property Type As GraphicsAnimationBuilderType
-        Get
-            Return m_Type
-        End Get
-    End Property
 End Class
 
 ''' <summary>
@@ -101,7 +92,7 @@ Public Class GraphicsXML
                 Return s
             Case GetType(Boolean)
                 Return Boolean.Parse(s)
-            Case GetType(Single), GetType(Double), GetType(Integer), GetType(Long)
+            Case GetType(Single), GetType(Integer)
                 Return Convert.ChangeType(s, t, CultureInfo.InvariantCulture)
             Case GetType(GraphicsVector)
                 Dim v As Single() = ParseSingles(s)
@@ -120,7 +111,7 @@ Public Class GraphicsXML
     End Function
 
     Private Shared Function Join(ParamArray v As Single()) As String
-        Return String.Join(",", v.Select(Function(f) f.ToString("R", CultureInfo.InvariantCulture)))
+        Return String.Join(",", v.Select(Function(f) f.ToString(CultureInfo.InvariantCulture)))
     End Function
 
     Public Shared Function ObjectToString(v As Object) As String
@@ -136,8 +127,6 @@ Public Class GraphicsXML
         ElseIf TypeOf v Is GraphicsSize Then
             Dim z As GraphicsSize = CType(v, GraphicsSize)
             Return Join(z.Width, z.Height)
-        ElseIf TypeOf v Is Single Then
-            Return CSng(v).ToString("R", CultureInfo.InvariantCulture)
         ElseIf TypeOf v Is IFormattable AndAlso Not v.GetType().IsEnum Then
             Return CType(v, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture)
         End If

@@ -11,12 +11,6 @@ Public Class DataTests
         Return l
     End Function
 
-    Private Shared Sub Update(d As IGraphicsData, name As String, value As String)
-        d.BeginUpdate()
-        d.GetItem(name).Value = value
-        d.EndUpdate()
-    End Sub
-
     <Fact>
     Sub ChangedItemReachesItsObjectOnALaterFrame()
         Dim t As New TextObject(c) With {.Name = "Title"}

@@ -21,6 +21,15 @@ Module TestHelper
         Next
     End Sub
 
+    ''' <summary>
+    ''' One update of one data item, as a data source's caller makes it.
+    ''' </summary>
+    Sub Update(d As IGraphicsData, name As String, value As String)
+        d.BeginUpdate()
+        d.GetItem(name).Value = value
+        d.EndUpdate()
+    End Sub
+
     Function ToXml(p As GraphicsProperties, Optional flags As GraphicsXMLFlags = GraphicsXMLFlags.None) As Xml.XmlNode
         Return p.ToXML(New Xml.XmlDocument(), flags)
     End Function

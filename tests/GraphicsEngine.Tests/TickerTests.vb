@@ -17,12 +17,6 @@ Public Class TickerTests
         End Get
     End Property
 
-    Private Shared Sub Update(d As IGraphicsData, name As String, value As String)
-        d.BeginUpdate()
-        d.GetItem(name).Value = value
-        d.EndUpdate()
-    End Sub
-
     <Fact>
     Sub ReplaceModeEntersAtTheRightMovesSpeedAFrameAndLoops()
         ticker.Text = String.Join(" ", Enumerable.Repeat("word", 30))
