@@ -19,12 +19,6 @@ Public Class GraphicsInstance
         m_RenderTarget = New GraphicsRenderTarget(s)
     End Sub
 
-    Public ReadOnly Property RenderTarget As GraphicsRenderTarget
-        Get
-            Return m_RenderTarget
-        End Get
-    End Property
-
     Public Sub AddDestination(d As GraphicsDestination)
         SyncLock m_Destinations
             m_Destinations.Add(d)
