@@ -127,11 +127,16 @@ Public Class AnimationTests
         Assert.True(title.Visible)
     End Sub
 
+    Private Function Logo(source As String) As ImageObject
+        Dim img As New ImageObject(c) With {.Name = "Logo"}
+        img.Bitmap.Source = source
+        c.Add(img, True)
+        Return img
+    End Function
+
     <Fact>
     Sub ImageSequencePlaysPositionOnceAndHolds()
-        Dim img As New ImageObject(c) With {.Name = "Logo"}
-        img.Bitmap.Source = Folder(5)
-        c.Add(img, True)
+        Dim img As ImageObject = Logo(Folder(5))
         Dim t As GraphicsTimeline = Play(New ImageSequenceTransition(c), name:="Logo")
         Assert.Equal(0.0F, img.Bitmap.GetPropertySingle("Position"))
         Tick(30)
@@ -146,9 +151,7 @@ Public Class AnimationTests
 
     <Fact>
     Sub ImageSequenceLoopAdvancesBySpeedOverFrameCount()
-        Dim img As New ImageObject(c) With {.Name = "Logo"}
-        img.Bitmap.Source = Folder(25)
-        c.Add(img, True)
+        Dim img As ImageObject = Logo(Folder(25))
         Play(New ImageSequenceLoopTransition(c), name:="Logo")
         Tick(10)
         Assert.Equal(0.4F, img.Bitmap.GetPropertySingle("Position"), 4)
