@@ -271,11 +271,17 @@ Public Class GraphicsTimeline
             Dim p As GraphicsProperty = m_References(i).CurrentProperty
             If p IsNot Nothing Then Write(i, m_Animations(i).NextValue(p.Value))
         Next
-        If m_Animations.All(Function(a) a.Done AndAlso Not a.Holding) Then
-            m_Clock = Nothing
-            m_Active = False
-            RaiseEvent ActiveChanged(Me, EventArgs.Empty)
-        End If
+        If m_Animations.All(Function(a) a.Done AndAlso Not a.Holding) Then [Stop]()
+    End Sub
+
+    ''' <summary>
+    ''' Goes inactive and leaves the clock, so the properties show their static values again.
+    ''' </summary>
+    Friend Sub [Stop]()
+        If Not m_Active Then Return
+        m_Clock = Nothing
+        m_Active = False
+        RaiseEvent ActiveChanged(Me, EventArgs.Empty)
     End Sub
 End Class
 

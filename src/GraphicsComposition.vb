@@ -269,6 +269,7 @@ Public Class GraphicsComposition
 
     Private m_Events As New Dictionary(Of String, List(Of GraphicsEventItem))
     Private m_Timeline As GraphicsTimeline
+    Private m_Timelines As New List(Of GraphicsTimeline)
     Private m_TimelineType As GraphicsEventType
 
     Public Sub New(dev As GraphicsDevice)
@@ -317,13 +318,18 @@ Public Class GraphicsComposition
 
     ''' <summary>
     ''' Builds one timeline from every applying item's builder, starts it on the clock and makes it
-    ''' the composition's current timeline.
+    ''' the composition's current timeline. Earlier timelines that only hold their end stop.
     ''' </summary>
     Public Function BeginStoryboard(e As GraphicsEventType, fields As String()) As GraphicsTimeline
         Dim t As New GraphicsTimeline(Me)
         For Each kv As KeyValuePair(Of GraphicsObject, GraphicsEventItem) In GetApplying(e, fields)
             t.Build(kv.Value.Builder, e, kv.Key)
         Next
+        For Each old As GraphicsTimeline In m_Timelines.Where(Function(x) x.StoppedOrHolding).ToArray()
+            old.Stop()
+            m_Timelines.Remove(old)
+        Next
+        m_Timelines.Add(t)
         m_Timeline = t
         m_TimelineType = e
         t.Start()
@@ -339,9 +345,12 @@ Public Class GraphicsComposition
         End Get
     End Property
 
+    ''' <summary>
+    ''' Running while the current timeline plays; one that only holds its end reads as Stopped.
+    ''' </summary>
     Public ReadOnly Property TimelineState As GraphicsTimelineState
         Get
-            If m_Timeline IsNot Nothing AndAlso m_Timeline.IsActive Then Return GraphicsTimelineState.Running
+            If m_Timeline IsNot Nothing AndAlso Not m_Timeline.StoppedOrHolding Then Return GraphicsTimelineState.Running
             Return GraphicsTimelineState.Stopped
         End Get
     End Property

@@ -60,7 +60,7 @@ Public Class AnimationTests
         Assert.Equal(0.0F, title.Opacity)
         Assert.True(t.StoppedOrHolding)
         Assert.True(t.IsActive)
-        Assert.Equal(GraphicsTimelineState.Running, c.TimelineState)
+        Assert.Equal(GraphicsTimelineState.Stopped, c.TimelineState)
         Assert.Equal(GraphicsEventType.DataChangeOut, c.TimelineType)
         Assert.Equal(1.0F, title.GetProperty("Opacity").StaticValue)
     End Sub

@@ -80,7 +80,17 @@ Public Class DataTests
         Frames(i, 2)
         Assert.Equal("5", away.Text)
         Assert.Equal(-100.0F, b.X)
-        Assert.Equal(GraphicsTimelineState.Running, c.TimelineState)
+        Assert.Equal(GraphicsTimelineState.Stopped, c.TimelineState)
+        ' A second update plays both storyboards again; the held Out timeline stops.
+        Dim held As GraphicsTimeline = c.Timeline
+        Update(dc, "Away.Text", "6")
+        Frames(i, 31)
+        Assert.False(held.IsActive)
+        Assert.Equal(-50.0F, b.X)
+        Frames(i, 29)
+        Assert.Equal("5", away.Text)
+        Frames(i, 2)
+        Assert.Equal("6", away.Text)
     End Sub
 
     <Fact>
