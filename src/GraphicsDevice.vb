@@ -150,20 +150,15 @@ Public Class GraphicsRenderTarget
 End Class
 
 ''' <summary>
-''' The host's window, as far as a swap chain needs it.
+''' The host's window, as far as a swap chain needs it. The host sets ClientSize when the window
+''' is resized.
 ''' </summary>
 Public Class GraphicsWindow
-    Private m_ClientSize As GraphicsSize
-
     Public Sub New(clientSize As GraphicsSize)
-        m_ClientSize = clientSize
+        Me.ClientSize = clientSize
     End Sub
 
-    Public ReadOnly Property ClientSize As GraphicsSize
-        Get
-            Return m_ClientSize
-        End Get
-    End Property
+    Public Property ClientSize As GraphicsSize
 End Class
 
 ''' <summary>

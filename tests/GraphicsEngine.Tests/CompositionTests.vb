@@ -187,10 +187,23 @@ Public Class CompositionTests
     End Sub
 
     <Fact>
-    Sub SwapChainDestinationLetterboxesToSixteenByNine()
-        Dim d As GraphicsDevice = NewDevice()
+    Sub SwapChainDestinationPresentsEachFrameLetterboxedToSixteenByNine()
+        Dim d As New StandInSwapChainDevice(New GraphicsRational(60, 1))
+        Dim i As New GraphicsInstance(d, New GraphicsComposition(d))
+        Dim s As New GraphicsSwapChainDestination(d, New GraphicsWindow(New GraphicsSize(1920, 1200)))
+        i.AddDestination(s)
+        Frames(i, 3)
+        Assert.Equal(3, d.SwapChain.Presented)
+        Assert.Equal(ColorF.DarkerGray, d.SwapChain.GetRenderTarget().BackgroundColor)
         Dim rt As New GraphicsSize(1280, 800)
-        Assert.Equal(1.5F, New GraphicsSwapChainDestination(d, New GraphicsWindow(New GraphicsSize(1920, 1200))).GetZoomRatio(rt))
-        Assert.Equal(1.35F, New GraphicsSwapChainDestination(d, New GraphicsWindow(New GraphicsSize(2560, 1080))).GetZoomRatio(rt))
+        Assert.Equal(1.5F, s.GetZoomRatio(rt))
+        Dim resized As Integer
+        AddHandler s.SizeChanged, Sub() resized += 1
+        d.SwapChain.Resize(New GraphicsSize(2560, 1080))
+        Assert.Equal(1, resized)
+        Assert.Equal(1.35F, s.GetZoomRatio(rt))
+        Frames(i, 1)
+        Assert.Equal(4, d.SwapChain.Presented)
+        Assert.Equal(New GraphicsSize(2560, 1080), d.SwapChain.GetRenderTarget().Surface.Size)
     End Sub
 End Class
