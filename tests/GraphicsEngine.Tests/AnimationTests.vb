@@ -30,6 +30,7 @@ Public Class AnimationTests
 
     <Fact>
     Sub FadeShowsAnimatedValuesThenTheStaticValue()
+        title.Opacity = 0.6F
         Dim sources As New List(Of IChangeSource)
         AddHandler title.PropertyChanged, Sub(s, e) If e.Property.Name = "Opacity" Then sources.Add(e.Source)
         Dim t As GraphicsTimeline = Play(New FadeTransition(c))
@@ -37,11 +38,12 @@ Public Class AnimationTests
         Assert.Equal(GraphicsTimelineState.Running, c.TimelineState)
         Assert.Equal(GraphicsEventType.DataChangeIn, c.TimelineType)
         Tick(30)
-        Assert.Equal(0.5F, title.Opacity, 4)
+        ' The fade ends at the object's own Opacity.
+        Assert.Equal(0.3F, title.Opacity, 4)
         Assert.False(t.StoppedOrHolding)
         ' A static change made during the animation shows only once it ends.
         title.Opacity = 0.8F
-        Assert.Equal(0.5F, title.Opacity, 4)
+        Assert.Equal(0.3F, title.Opacity, 4)
         Tick(30)
         Assert.True(t.StoppedOrHolding)
         Assert.False(t.IsActive)
@@ -92,6 +94,10 @@ Public Class AnimationTests
         Play(New ExpandTransition(c) With {.Direction = GraphicsDirection.Center})
         Assert.Equal(GraphicsVector.Zero, title.Dimensions)
         Assert.Equal(New GraphicsVector(200, 345, 0), title.Location)
+        c.GetEvents("Title").Clear()
+        Play(New ExpandTransition(c) With {.Direction = GraphicsDirection.Right})
+        Assert.Equal(New GraphicsVector(0, 90, 0), title.Dimensions)
+        Assert.Equal(New GraphicsVector(300, 300, 0), title.Location)
     End Sub
 
     <Fact>
@@ -99,7 +105,8 @@ Public Class AnimationTests
         Play(New BounceTransition(c))
         Assert.Equal(New GraphicsVector(-200, 270, 0), title.Location)
         Tick(15)
-        Assert.InRange(title.Y, 270.0F, 300.0F)
+        ' BounceOut(0.25) is 0.4727, well off the straight line's 277.5.
+        Assert.Equal(284.18F, title.Y, 2)
         Tick(45)
         Assert.Equal(New GraphicsVector(100, 300, 0), title.Location)
     End Sub
@@ -152,12 +159,14 @@ Public Class AnimationTests
     <Fact>
     Sub ImageSequenceLoopAdvancesBySpeedOverFrameCount()
         Dim img As ImageObject = Logo(Folder(25))
-        Play(New ImageSequenceLoopTransition(c), name:="Logo")
+        Dim b As New ImageSequenceLoopTransition(c)
+        b.GetProperty(GraphicsAnimationBuilder.SPEED_PROPERTY).Value = 2.0F
+        Play(b, name:="Logo")
         Tick(10)
-        Assert.Equal(0.4F, img.Bitmap.GetPropertySingle("Position"), 4)
-        img.Bitmap.Source = Folder(10)
+        Assert.Equal(0.8F, img.Bitmap.GetPropertySingle("Position"), 4)
+        img.Bitmap.Source = Folder(20)
         Tick(1)
-        Assert.Equal(0.5F, img.Bitmap.GetPropertySingle("Position"), 4)
+        Assert.Equal(0.9F, img.Bitmap.GetPropertySingle("Position"), 4)
         c.GetEvents("Logo").Clear()
         Assert.Empty(Play(New ImageSequenceLoopTransition(c)).Animations)
     End Sub

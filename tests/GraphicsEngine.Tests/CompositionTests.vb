@@ -94,10 +94,18 @@ Public Class CompositionTests
     End Sub
 
     <Fact>
-    Sub RendererPresentsInstancesOnItsThreadUntilDisposed()
+    Sub RendererPlaysAndPresentsInstancesOnItsThreadUntilDisposed()
         Dim d As GraphicsDevice = NewDevice()
+        Dim c As New GraphicsComposition(d)
+        Dim title As New TextObject(c) With {.Name = "Title"}
+        c.Add(title, True)
+        c.GetEvents("Title").Add(New GraphicsEventItem(GraphicsEventType.DataChangeIn, New FadeTransition(c)))
+        Dim tickThread As Integer
+        AddHandler c.GetClock().FrameTick, Sub() tickThread = Environment.CurrentManagedThreadId
+        c.GetClock().Start()
+        Dim t As GraphicsTimeline = c.BeginStoryboard(GraphicsEventType.DataChangeIn, Nothing)
         Dim dest As New CountingDestination(d)
-        Dim i1 As New GraphicsInstance(d, NewComposition())
+        Dim i1 As New GraphicsInstance(d, c)
         Dim i2 As New GraphicsInstance(d, NewComposition())
         i1.AddDestination(dest)
         Dim r As New GraphicsRenderer(d)
@@ -106,8 +114,13 @@ Public Class CompositionTests
         Threading.Thread.Sleep(500)
         Dim fps As Integer = r.FPS
         Assert.InRange(fps, 10, 40)
+        Assert.InRange(title.Opacity, 0.1F, 0.9F)
         Assert.True(dest.Frames >= fps)
         Assert.InRange(r.FPS, 0, 5)
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Not t.IsActive, 5000))
+        Assert.Equal(1.0F, title.Opacity)
+        Assert.NotEqual(0, tickThread)
+        Assert.NotEqual(Environment.CurrentManagedThreadId, tickThread)
         r.Dispose()
         Dim frames As Integer = dest.Frames
         Threading.Thread.Sleep(100)

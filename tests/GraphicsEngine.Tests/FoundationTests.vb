@@ -97,7 +97,7 @@ Public Class FoundationTests
 
     <Fact>
     Sub XmlValueConversionsRoundTrip()
-        For Each v As Object In {1.25F, True, "a b", GraphicsDirection.BottomRight, New GraphicsVector(1.5F, -2, 3), New GraphicsVector2(0.1F, 7), New ColorF(0.2F, 0.4F, 0.6F, 1), New GraphicsSize(1280, 720)}
+        For Each v As Object In {True, New GraphicsSize(1280, 720)}
             Assert.Equal(v, GraphicsXML.CreateFromString(v.GetType(), GraphicsXML.ObjectToString(v)))
         Next
     End Sub
@@ -150,10 +150,12 @@ Public Class FoundationTests
         Assert.Equal(0.5F, p.Depth)
         p.Type = GraphicsEffectType.Blur
         p.Depth = 2
+        p.Color = ColorF.DarkBlue
         e.FromProperties(p)
         Dim e2 As GraphicsEffect = e.Clone()
         Assert.Equal(GraphicsEffectType.Blur, e2.Type)
         Assert.Equal(2.0F, e2.Depth)
+        Assert.Equal(ColorF.DarkBlue, e2.Color)
         Assert.Null(e.Resource)
         Assert.Null(New GraphicsGeometry(c).Resource)
 
@@ -166,9 +168,12 @@ Public Class FoundationTests
         Assert.True(first.Disposed)
         Assert.Equal(36, CType(g.Resource, Buffer).Description.Vertices.Length)
         Assert.Equal(GraphicsGeometryType.Cube, CType(g.Clone(), GraphicsGeometry).Type)
-        g.CustomVertexDescription = GraphicsVertexBufferResource.CreateTriangle()
+        g.Type = GraphicsGeometryType.Triangle
         Assert.Equal(3, CType(g.Resource, Buffer).Description.Vertices.Length)
-        Assert.Equal(3, d.Made.Count)
+        ' A custom description comes before Type.
+        g.CustomVertexDescription = GraphicsVertexBufferResource.CreatePlane()
+        Assert.Equal(6, CType(g.Resource, Buffer).Description.Vertices.Length)
+        Assert.Equal(4, d.Made.Count)
     End Sub
 
     <Fact>

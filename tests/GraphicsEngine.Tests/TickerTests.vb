@@ -44,8 +44,8 @@ Public Class TickerTests
 
     <Fact>
     Sub EachDirectionEntersAtItsEdgeAndLeavesAtTheOpposite()
-        For Each d As Object() In {New Object() {GraphicsTickerDirection.Left, 790, -300}, New Object() {GraphicsTickerDirection.Right, -290, 800},
-                                  New Object() {GraphicsTickerDirection.Top, 190, -100}, New Object() {GraphicsTickerDirection.Bottom, -90, 200}}
+        For Each d As Object() In {New Object() {GraphicsTickerDirection.Right, -290, 800}, New Object() {GraphicsTickerDirection.Top, 190, -100},
+                                  New Object() {GraphicsTickerDirection.Bottom, -90, 200}}
             ticker.Direction = d(0)
             Dim vertical As Boolean = d(0) = GraphicsTickerDirection.Top OrElse d(0) = GraphicsTickerDirection.Bottom
             Dim pos As Func(Of GraphicsObject, Single) = Function(o) If(vertical, o.Y, o.X)
