@@ -206,6 +206,8 @@ Public Class GraphicsDataComposition
                     For Each d As IGraphicsData In p.Data
                         d.EndUpdate()
                     Next
+                    ' Every source has had its EndUpdate, so Completed ends none again.
+                    p.Data = {}
 
                     If p.OutTimeline IsNot Nothing Then
                         p.State = PendingUpdateState.OutTransitionWait

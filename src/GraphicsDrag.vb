@@ -42,15 +42,15 @@ Public Class GraphicsDrag
             Return GraphicsVector2.Zero
         End If
 
-        ' The last position advances only when a nonzero step is reported, so slow motion builds
-        ' up: offsets 0.3 then 0.6 give 0 then 1. Math.Round rounds halves to even, so 0.5 gives
-        ' 0.
+        ' The last position advances by each nonzero step reported, so slow motion builds up
+        ' (offsets 0.3 then 0.6 give 0 then 1) and the steps add up to the motion. Math.Round
+        ' rounds halves to even, so 0.5 gives 0.
         Dim x As Single = CSng(Math.Round((v.X - m_DragLast.X), 0))
         Dim y As Single = CSng(Math.Round((v.Y - m_DragLast.Y), 0))
 
         If x <> 0 Or y <> 0 Then
             m_Moved = True
-            m_DragLast = v
+            m_DragLast = New GraphicsVector2(m_DragLast.X + x, m_DragLast.Y + y)
         End If
 
         Return New GraphicsVector2(x, y)

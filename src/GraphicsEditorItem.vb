@@ -289,7 +289,7 @@ Public Class GraphicsEditorItem
     End Function
 
     Private Function HitRotate(p As GraphicsVector2) As Boolean
-        If m_Rotate.Bounds.Contains(p) Then Return True
+        If m_Rotate.Visible AndAlso m_Rotate.Bounds.Contains(p) Then Return True
         Return False
     End Function
 

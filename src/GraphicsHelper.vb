@@ -99,25 +99,25 @@ Public Class GraphicsHelper
 
         ' X limits are applied before Y limits, and this Y step can move X again.
         If p0y < 0 Then
-            Dim offset As Single = CType((p0x - Math.Cos(angleRad) * p0y), Single)
+            Dim offset As Single = CType((p0x - p0y / Math.Tan(angleRad)), Single)
             p0y = 0
             p0x = offset
         End If
 
         If p0y > 1 Then
-            Dim offset As Single = CType((p0x + Math.Cos(angleRad) * (1 - p0y)), Single)
+            Dim offset As Single = CType((p0x + (1 - p0y) / Math.Tan(angleRad)), Single)
             p0y = 1
             p0x = offset
         End If
 
         If p2y < 0 Then
-            Dim offset As Single = CType((p2x - Math.Cos(angleRad) * p2y), Single)
+            Dim offset As Single = CType((p2x - p2y / Math.Tan(angleRad)), Single)
             p2y = 0
             p2x = offset
         End If
 
         If p2y > 1 Then
-            Dim offset As Single = CType((p2x + Math.Cos(angleRad) * (1 - p2y)), Single)
+            Dim offset As Single = CType((p2x + (1 - p2y) / Math.Tan(angleRad)), Single)
             p2y = 1
             p2x = offset
         End If

@@ -181,8 +181,8 @@ Public Class GraphicsProperty : Inherits GraphicsBase : Implements IChangeEvent
         End If
 
         If ValueEquals(m_Value, value) = False Then
-            ' Only one previous value is kept; the older one is disposed.
-            DisposeValue(m_PreviousValue)
+            ' Only one previous value is kept; the older one is disposed unless it is the default.
+            If Not Object.ReferenceEquals(m_PreviousValue, m_DefaultValue) Then DisposeValue(m_PreviousValue)
             m_PreviousValue = m_Value
             m_Value = value
             ' While animating, a static change does not show through Value until the animation

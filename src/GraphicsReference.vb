@@ -20,14 +20,15 @@ Public Class GraphicsPropertyReference
     End Property
     ''' <summary>
     ''' The base call runs first, so an Object change has already updated m_Object. The path is
-    ''' re-resolved only when the Property value itself changes.
+    ''' re-resolved when the Property or the Object value changes.
     ''' </summary>
     Protected Overrides Sub OnPropertyChanged(ByVal e As GraphicsPropertyEventArgs)
         MyBase.OnPropertyChanged(e)
-        If (e.Property.Name = PROPERTY_PROPERTY) Then RefreshProperty()
+        If (e.Property.Name = PROPERTY_PROPERTY OrElse e.Property.Name = OBJECT_PROPERTY) Then RefreshProperty()
     End Sub
     Public Sub RefreshProperty()
-        ' With no resolved object, m_Property keeps whatever it held before.
+        ' With no resolved object there is no property.
+        m_Property = Nothing
         If (m_Object IsNot Nothing) Then
             Dim path As String = [Property]()
             m_Property = GetSubProperty(m_Object, path)

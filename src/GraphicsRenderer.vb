@@ -30,11 +30,7 @@ Public Class GraphicsRenderer
     ''' </summary>
     Public ReadOnly Property FPS() As Integer
         Get
-            Try
-                Return m_FPS
-            Finally
-                m_FPS = 0
-            End Try
+            Return Threading.Interlocked.Exchange(m_FPS, 0)
         End Get
     End Property
     Private Sub RenderThread()
@@ -58,7 +54,7 @@ Public Class GraphicsRenderer
                     Next
                 End SyncLock
                 ' Counts one frame per pass, however many instances presented.
-                If (drawn) Then m_FPS += 1
+                If (drawn) Then Threading.Interlocked.Increment(m_FPS)
                 ' The comparison uses 100 ns ticks, so a 40 ms frame is 400,000. Accumulating the
                 ' target time since start lets a slow frame be caught up instead of drifting.
                 avgInterval += m_Interval

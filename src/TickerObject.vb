@@ -52,9 +52,9 @@ Imports System.Linq
         If (TypeOf m_Template Is GraphicsEngine.TextObject) Then
 
             Dim szText As String = CType(m_Template, GraphicsEngine.TextObject).Text
-            ' With no incoming data, the template's own text is used.
+            ' With no incoming data, or none for the ticker text, the template's own text is used.
             If (Not data Is Nothing) Then
-                szText = GetTextData(data)
+                szText = If(GetTextData(data), szText)
             End If
 
             Return CreateObjectsFromText(szText)
@@ -508,18 +508,18 @@ Imports System.Linq
 
                     Case GraphicsEngine.GraphicsTickerDirection.Bottom
 
-                        If o.Y <= 0 Then
+                        If o.Y + o.Height <= screenLength Then
                             currentWidth = o.Height
-                        ElseIf o.Y < screenLength Then
-                            currentWidth = o.Y
+                        Else
+                            currentWidth = screenLength - o.Y
                         End If
 
                     Case GraphicsEngine.GraphicsTickerDirection.Right
 
-                        If o.X <= 0 Then
+                        If o.X + o.Width <= screenLength Then
                             currentWidth = o.Width
-                        ElseIf o.X < screenLength Then
-                            currentWidth = o.X
+                        Else
+                            currentWidth = screenLength - o.X
                         End If
 
                     Case Else

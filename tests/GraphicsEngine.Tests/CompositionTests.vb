@@ -91,6 +91,12 @@ Public Class CompositionTests
         p.RefreshObjectName()
         Assert.Equal("Headline", p.Object)
         Assert.Same(title, p.CurrentObject)
+        ' A new Object keeps the path and resolves it on the new object.
+        p.Object = "Box"
+        p.CurrentProperty.SetValue(66.0F, New GraphicsTimeline(c))
+        Assert.Equal(66.0F, c.FindObject("Box").Y)
+        p.Object = "Nope"
+        Assert.Null(p.CurrentProperty)
     End Sub
 
     <Fact>

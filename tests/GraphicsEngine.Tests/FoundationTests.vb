@@ -46,7 +46,8 @@ Public Class FoundationTests
 
     <Fact>
     Sub PropertyNoticesCarryPathPreviousValueAndDefaults()
-        Dim r As New RectangleObject(NewComposition())
+        Dim c As GraphicsComposition = NewComposition()
+        Dim r As New RectangleObject(c)
         Dim paths As New List(Of String)
         AddHandler r.PropertyChanged, Sub(sender, e) paths.Add(e.GetSourceName(Nothing))
         r.Fill.Color = ColorF.Green
@@ -59,6 +60,12 @@ Public Class FoundationTests
         ' A value equal to the current one changes nothing and sends no notice.
         r.Fill.Color = ColorF.Green
         Assert.Single(paths)
+        ' Two later changes do not dispose the instance held as the default.
+        Dim fill As GraphicsProperty = r.GetProperty(RectangleObject.FILL_PROPERTY)
+        fill.SetAsDefault()
+        fill.Value = New GraphicsBrush(c) With {.Color = ColorF.Black}
+        fill.Value = New GraphicsBrush(c)
+        Assert.NotEqual(0, CType(fill.DefaultValue, GraphicsProperties).PropertyCount)
 
         Dim a As New GraphicsGradientStop, b As New GraphicsGradientStop
         Assert.True(a = b)
@@ -108,8 +115,8 @@ Public Class FoundationTests
         d.Begin(New GraphicsVector2(0, 0), False)
         Assert.Equal(GraphicsVector2.Zero, d.Move(New GraphicsVector2(0.3F, 0)))
         Assert.Equal(New GraphicsVector2(1, 0), d.Move(New GraphicsVector2(0.6F, 0)))
-        ' 0.5 from the last applied position rounds to even, so nothing moves.
-        Assert.Equal(GraphicsVector2.Zero, d.Move(New GraphicsVector2(1.1F, 0)))
+        ' 0.5 from the last applied position (1, not 0.6) rounds to even, so nothing moves.
+        Assert.Equal(GraphicsVector2.Zero, d.Move(New GraphicsVector2(1.5F, 0)))
         Assert.Equal(New GraphicsVector2(3, -2), d.Move(New GraphicsVector2(3.6F, -2)))
         Assert.True(d.End())
         Assert.False(d.Dragging)
@@ -133,6 +140,10 @@ Public Class FoundationTests
         Assert.Equal(GraphicsFormat.HD1080, GraphicsHelper.GetFormatFromSize(New GraphicsSize(640, 480)))
         Assert.Equal(1.0F, GraphicsHelper.MinSingle(Single.NaN, 1))
         Assert.Equal({0.0F, 0.0F, 1.0F, 0.0F}, GraphicsHelper.AngleToPoints(0))
+        ' At 60 degrees the ends are moved along the line onto the top and bottom edges.
+        Dim g() As Single = GraphicsHelper.AngleToPoints(60)
+        Assert.Equal(60.0F, GraphicsHelper.PointsToAngle(g(0), g(1), g(2), g(3)), 3)
+        Assert.Equal({0.0F, 1.0F}, {g(1), g(3)})
         Assert.Equal({-0.5F, 0.0F, 4.5F, 0.0F}, GraphicsHelper.AngleToPoints(0, 4, 3))
         Assert.Equal(270.0F, GraphicsHelper.PointsToAngle(0, 0, 0, -1))
         Assert.Equal(0.0F, GraphicsHelper.PointsToAngle(2, 2, 2, 2))

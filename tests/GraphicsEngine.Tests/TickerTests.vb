@@ -48,14 +48,20 @@ Public Class TickerTests
                                   New Object() {GraphicsTickerDirection.Bottom, -90, 200}}
             ticker.Direction = d(0)
             Dim vertical As Boolean = d(0) = GraphicsTickerDirection.Top OrElse d(0) = GraphicsTickerDirection.Bottom
+            ticker.Text = String.Join(If(vertical, vbLf, " "), Enumerable.Repeat("word", If(vertical, 5, 100)))
             Dim pos As Func(Of GraphicsObject, Single) = Function(o) If(vertical, o.Y, o.X)
             c.GetClock().Start()
             Frames(i, 2)
             Assert.Equal(CSng(d(1)), pos(Items.Single()))
             Dim seen As New List(Of Single)
-            For k As Integer = 1 To 130
+            For k As Integer = 1 To 150
                 Frames(i, 1)
                 seen.AddRange(Items.Select(pos))
+                ' Each item follows the one before it with no gap.
+                Dim os As GraphicsObject() = Items.OrderBy(pos).ToArray()
+                For n As Integer = 1 To os.Length - 1
+                    Assert.Equal(pos(os(n - 1)) + If(vertical, os(n - 1).Height, os(n - 1).Width), pos(os(n)))
+                Next
             Next
             Assert.Equal(CSng(d(2)), If(d(2) < 0, seen.Min(), seen.Max()))
         Next
@@ -116,6 +122,11 @@ Public Class TickerTests
         Assert.Equal("Goal", CType(shown.Composition.FindObject("Headline"), TextObject).Text)
         Assert.Equal("b.png", CType(shown.Composition.FindObject("Logo"), ImageObject).Bitmap.Source)
         Assert.Equal("Goal", CType(l.Composition.FindObject("Headline"), TextObject).Text)
+        ' A batch with no text item, still pending when the template becomes text, shows its text.
+        Update(d, "Ticker.Headline.Text", "Late")
+        ticker.Template = New TextObject(ticker.Composition) With {.Text = "Plain"}
+        Frames(i, 3)
+        Assert.Equal("Plain", CType(Items.Single(), TextObject).Text)
     End Sub
 
     <Fact>
