@@ -72,7 +72,7 @@ Public MustInherit Class GraphicsProperties : Inherits GraphicsBase : Implements
         GetProperty(name).Value = value
     End Sub
 
-    Public Function GetPropertVector(ByVal name As String) As GraphicsVector
+    Public Function GetPropertyVector(ByVal name As String) As GraphicsVector
         Dim v As Object = GetProperty(name).Value
         If v Is Nothing = True Then
             Return Nothing
