@@ -12,8 +12,7 @@
         Dim a As GraphicsAnimation = CreateAnimation()
         a.Property = "Visible"
         a.StopPosition = 1000.0F
-        Dim speed As Single = GetSpeed()
-        a.Change = speed
+        a.Change = GetSpeed()
         a.ChangeConverter = New BlinkChangeConverter
         t.Animations.Add(a)
     End Sub

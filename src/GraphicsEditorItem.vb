@@ -130,7 +130,7 @@ Public Class GraphicsEditorItem
         m_Rotate = New ImageObject(c)
         m_Rotate.Dimensions = New GraphicsVector(32, 32, 0)
         ' DirectCast throws InvalidCastException unless the bitmap is a GraphicsBitmapSource.
-        DirectCast(m_Rotate.Bitmap, GraphicsBitmapSource).Source = "resource:rotate32"
+        m_Rotate.Bitmap.Source = "resource:rotate32"
         AddDisp(m_Rotate)
 
     End Sub

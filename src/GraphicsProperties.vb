@@ -62,8 +62,7 @@ Public MustInherit Class GraphicsProperties : Inherits GraphicsBase : Implements
     Public Function GetPropertySingle(ByVal name As String) As Single
         ' Value returns the animated value while a change source is attached, so this is not
         ' necessarily StaticValue. A Nothing value converts to 0.
-        Dim v As Single = CType(GetProperty(name).Value, Single)
-        Return v
+        Return CType(GetProperty(name).Value, Single)
     End Function
 
     Public Sub SetPropertySingle(ByVal name As String, ByVal value As Single)

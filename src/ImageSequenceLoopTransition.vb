@@ -26,7 +26,7 @@ Public Class ImageSequenceLoopTransition
             Dim img As ImageObject = CType(o, ImageObject)
             ' Held through WithEvents, so a SourceChanged event recomputes Change. Each build
             ' replaces it, so only the latest source is tracked.
-            m_Source = CType(img.Bitmap, GraphicsBitmapSource)
+            m_Source = img.Bitmap
             If m_Source IsNot Nothing Then
                 Dim a As GraphicsAnimation = CreateAnimation()
                 Dim p As GraphicsProperty = m_Source.GetProperty("Position")

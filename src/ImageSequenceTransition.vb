@@ -9,7 +9,7 @@ Public Class ImageSequenceTransition
     ''' </summary>
     Protected Overrides Sub BuildInternal(ByVal t As GraphicsTimeline, ByVal e As GraphicsEventType, ByVal o As GraphicsObject)
         If o IsNot Nothing AndAlso TypeOf o Is ImageObject Then
-            Dim src As GraphicsBitmapSource = CType(CType(o, ImageObject).Bitmap, GraphicsBitmapSource)
+            Dim src As GraphicsBitmapSource = CType(o, ImageObject).Bitmap
             If src IsNot Nothing Then
                 Dim a As GraphicsAnimation = CreateAnimation()
                 Dim p As GraphicsProperty = src.GetProperty("Position")

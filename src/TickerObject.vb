@@ -220,7 +220,7 @@ Imports System.Linq
 
                 ElseIf TypeOf (obj) Is ImageObject Then
                     Dim i As ImageObject = CType(obj, ImageObject)
-                    Dim b As GraphicsBitmapSource = CType(i.Bitmap, GraphicsBitmapSource)
+                    Dim b As GraphicsBitmapSource = i.Bitmap
 
                     If Not b Is Nothing Then
 
@@ -327,7 +327,7 @@ Imports System.Linq
                     ElseIf TypeOf (obj) Is ImageObject Then
                         Dim i As ImageObject = CType(obj, ImageObject)
 
-                        Dim b As GraphicsBitmapSource = CType(i.Bitmap, GraphicsBitmapSource)
+                        Dim b As GraphicsBitmapSource = i.Bitmap
                         If Not b Is Nothing Then
                             CType(m_Data.Add(i.Name & "." & GraphicsBitmapSource.SOURCE_PROPERTY, GraphicsDataType.Image, Nothing, Nothing, b.Source), GraphicsDataItemImpl).AddInterface(sender)
                         End If
@@ -487,9 +487,7 @@ Imports System.Linq
         Dim totalPos As Single = 0
         Dim currentDirection As GraphicsEngine.GraphicsTickerDirection = Direction
 
-        Dim objs() As GraphicsEngine.GraphicsObject = Nothing
-
-        objs = m_CompositionRender.Objects
+        Dim objs() As GraphicsEngine.GraphicsObject = m_CompositionRender.Objects
 
         If Not objs Is Nothing Then
             Dim currentWidth As Single = 0
@@ -578,7 +576,6 @@ Imports System.Linq
     Private Function GetLastPosition() As Single
 
 
-        Dim currentDirection As GraphicsEngine.GraphicsTickerDirection = Direction
         Dim objs() As GraphicsEngine.GraphicsObject = m_CompositionRender.Objects
 
         If Not objs Is Nothing AndAlso objs.Length > 0 Then
