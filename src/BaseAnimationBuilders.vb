@@ -137,7 +137,7 @@ Public Class FlyTransition
         Dim location As GraphicsVector = CType(pLoc.StaticValue, GraphicsVector)
         Dim value As GraphicsVector = location
         ' The start position lies just outside the composition on the named side.
-        Dim palette As GraphicsSize = o.OwnerComposition.Size
+        Dim compositionSize As GraphicsSize = o.OwnerComposition.Size
         Dim size As GraphicsRectangleF = o.DisplayBounds
         Dim offset As GraphicsRectangleF = o.DisplayOffset
 
@@ -150,7 +150,7 @@ Public Class FlyTransition
                 ' Only the axes named by the direction change.
                 value.Y = -size.Height - offset.Y
             Case GraphicsDirection.Bottom, GraphicsDirection.BottomLeft, GraphicsDirection.BottomRight
-                value.Y = palette.Height - offset.Y
+                value.Y = compositionSize.Height - offset.Y
         End Select
 
         'Horizontal offset
@@ -158,7 +158,7 @@ Public Class FlyTransition
             Case GraphicsDirection.BottomLeft, GraphicsDirection.TopLeft, GraphicsDirection.Left
                 value.X = -size.Width - offset.X
             Case GraphicsDirection.BottomRight, GraphicsDirection.TopRight, GraphicsDirection.Right
-                value.X = palette.Width - offset.X
+                value.X = compositionSize.Width - offset.X
         End Select
 
         a.To = location

@@ -191,9 +191,9 @@ Public MustInherit Class GraphicsProperties : Inherits GraphicsBase : Implements
                                         curr.Dispose()
                                     End If
 
-                                    Dim fl As GraphicsCompositionLayer = x
-                                    fl.SetOwner(Me)
-                                    fl.ImportObjects(nInstance)
+                                    Dim layer As GraphicsCompositionLayer = x
+                                    layer.SetOwner(Me)
+                                    layer.ImportObjects(nInstance)
                                 End If
                                 p.Value = x
                             End If

@@ -12,11 +12,11 @@ Public Class ImageSequenceLoopTransition
     ''' </summary>
     Private Sub ConfigureAnimation()
         If (m_Animation IsNot Nothing And m_Source IsNot Nothing) Then
-            Dim va As Single = Me.Speed
-            If (va > 0) Then
-                Dim vp As Single = m_Source.FrameCount
-                If (vp > 0) Then
-                    m_Animation.Change = (1.0F / vp) * va
+            Dim loopSpeed As Single = Me.Speed
+            If (loopSpeed > 0) Then
+                Dim frameCount As Single = m_Source.FrameCount
+                If (frameCount > 0) Then
+                    m_Animation.Change = (1.0F / frameCount) * loopSpeed
                 End If
             End If
         End If
