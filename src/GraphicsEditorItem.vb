@@ -32,10 +32,6 @@ Public Class GraphicsEditorItem
     Private m_Outline As RectangleObject
 
     Private m_Notches(7) As EditNotch
-    ''' <summary>
-    ''' The offsets of 8 and 16 in Compose are half and all of this width, so they must change with
-    ''' it.
-    ''' </summary>
     Private Const NOTCH_WIDTH As Integer = 16
 
     Private Const LABEL_HEIGHT As Integer = 30
@@ -238,22 +234,22 @@ Public Class GraphicsEditorItem
         If b.X <= 0 Or b.Y <= 0 Or b.Right >= sz.Width Or b.Bottom >= sz.Height Then
             'Compose in
             m_Notches(0).Rectangle.Location = New GraphicsVector(pt.X, pt.Y, 0)
-            m_Notches(1).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - 8, pt.Y, 0)
-            m_Notches(2).Rectangle.Location = New GraphicsVector(pt.X + b.Width - 16, pt.Y, 0)
-            m_Notches(3).Rectangle.Location = New GraphicsVector(pt.X, b.Location.Y + (b.Height / 2) - 8, 0)
-            m_Notches(4).Rectangle.Location = New GraphicsVector(pt.X + b.Width - 16, b.Location.Y + (b.Height / 2) - 8, 0)
-            m_Notches(5).Rectangle.Location = New GraphicsVector(pt.X, pt.Y + b.Height - 16, 0)
-            m_Notches(6).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - 8, pt.Y + b.Height - 16, 0)
-            m_Notches(7).Rectangle.Location = New GraphicsVector(pt.X + b.Width - 16, pt.Y + b.Height - 16, 0)
+            m_Notches(1).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - NOTCH_WIDTH \ 2, pt.Y, 0)
+            m_Notches(2).Rectangle.Location = New GraphicsVector(pt.X + b.Width - NOTCH_WIDTH, pt.Y, 0)
+            m_Notches(3).Rectangle.Location = New GraphicsVector(pt.X, b.Location.Y + (b.Height / 2) - NOTCH_WIDTH \ 2, 0)
+            m_Notches(4).Rectangle.Location = New GraphicsVector(pt.X + b.Width - NOTCH_WIDTH, b.Location.Y + (b.Height / 2) - NOTCH_WIDTH \ 2, 0)
+            m_Notches(5).Rectangle.Location = New GraphicsVector(pt.X, pt.Y + b.Height - NOTCH_WIDTH, 0)
+            m_Notches(6).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - NOTCH_WIDTH \ 2, pt.Y + b.Height - NOTCH_WIDTH, 0)
+            m_Notches(7).Rectangle.Location = New GraphicsVector(pt.X + b.Width - NOTCH_WIDTH, pt.Y + b.Height - NOTCH_WIDTH, 0)
         Else
             'Compose out
-            m_Notches(0).Rectangle.Location = New GraphicsVector(pt.X - 16, pt.Y - 16, 0)
-            m_Notches(1).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - 8, pt.Y - 16, 0)
-            m_Notches(2).Rectangle.Location = New GraphicsVector(pt.X + b.Width, pt.Y - 16, 0)
-            m_Notches(3).Rectangle.Location = New GraphicsVector(pt.X - 16, b.Location.Y + (b.Height / 2) - 8, 0)
-            m_Notches(4).Rectangle.Location = New GraphicsVector(pt.X + b.Width, b.Location.Y + (b.Height / 2) - 8, 0)
-            m_Notches(5).Rectangle.Location = New GraphicsVector(pt.X - 16, pt.Y + b.Height, 0)
-            m_Notches(6).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - 8, pt.Y + b.Height, 0)
+            m_Notches(0).Rectangle.Location = New GraphicsVector(pt.X - NOTCH_WIDTH, pt.Y - NOTCH_WIDTH, 0)
+            m_Notches(1).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - NOTCH_WIDTH \ 2, pt.Y - NOTCH_WIDTH, 0)
+            m_Notches(2).Rectangle.Location = New GraphicsVector(pt.X + b.Width, pt.Y - NOTCH_WIDTH, 0)
+            m_Notches(3).Rectangle.Location = New GraphicsVector(pt.X - NOTCH_WIDTH, b.Location.Y + (b.Height / 2) - NOTCH_WIDTH \ 2, 0)
+            m_Notches(4).Rectangle.Location = New GraphicsVector(pt.X + b.Width, b.Location.Y + (b.Height / 2) - NOTCH_WIDTH \ 2, 0)
+            m_Notches(5).Rectangle.Location = New GraphicsVector(pt.X - NOTCH_WIDTH, pt.Y + b.Height, 0)
+            m_Notches(6).Rectangle.Location = New GraphicsVector(pt.X + (b.Width / 2) - NOTCH_WIDTH \ 2, pt.Y + b.Height, 0)
             m_Notches(7).Rectangle.Location = New GraphicsVector(pt.X + b.Width, pt.Y + b.Height, 0)
         End If
 

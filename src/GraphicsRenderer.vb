@@ -58,7 +58,7 @@ Public Class GraphicsRenderer
                 ' The comparison uses 100 ns ticks, so a 40 ms frame is 400,000. Accumulating the
                 ' target time since start lets a slow frame be caught up instead of drifting.
                 avgInterval += m_Interval
-                Do While avgInterval > (sw.ElapsedMilliseconds * 10000)
+                Do While avgInterval > (sw.ElapsedMilliseconds * TimeSpan.TicksPerMillisecond)
                     Threading.Thread.Sleep(1)
                 Loop
             End While

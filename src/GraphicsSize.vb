@@ -65,6 +65,6 @@ Public Class GraphicsRational
     ''' One frame's length in 100 ns ticks: 25/1 gives 400,000 and 60/1 gives 166,666.
     ''' </summary>
     Public Function ToInterval() As Integer
-        Return CInt(Math.Floor(10000000L * m_Denominator / m_Numerator))
+        Return CInt(Math.Floor(TimeSpan.TicksPerSecond * m_Denominator / m_Numerator))
     End Function
 End Class
